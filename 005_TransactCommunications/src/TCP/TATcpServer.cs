@@ -103,7 +103,7 @@ namespace Transact.Communications.TCP
                     TATcpSession tcpSession = new TATcpSession(socket, _ReceiveBufferSize, sessionInfo.SessionID);
                     // The session number is sent before any handler runs, so the client learns it
                     // before the application touches the session.
-                    tcpSession.SendBytes((short)TAMessages.SessionID, sessionInfo.ToArray());
+                    tcpSession.SendBytes((short)ReservedPacketTypes.SessionID, sessionInfo.ToArray());
                     if (OnServerSessionConnectedEventHandler != null)
                         OnServerSessionConnectedEventHandler(tcpSession);
                     if(OnServerClientConnectedEventHandler != null)
@@ -191,7 +191,7 @@ namespace Transact.Communications.TCP
                 TcpClient socket = _Listener.EndAcceptTcpClient(result);
                 WireSessionID sessionInfo = new WireSessionID(_SessionIDGenerator.GetRandomNumber);
                 TATcpSession tcpSession = new TATcpSession(socket, _ReceiveBufferSize, sessionInfo.SessionID);
-                tcpSession.SendBytes((short)TAMessages.SessionID, sessionInfo.ToArray());
+                tcpSession.SendBytes((short)ReservedPacketTypes.SessionID, sessionInfo.ToArray());
                 // Re-armed before the handlers run, so a slow handler does not hold up the next
                 // connection.
                 _Listener.BeginAcceptTcpClient(new AsyncCallback(OnClientConnect), _Listener);

@@ -391,7 +391,7 @@ namespace Transact.Communications.TCP
 				    if(value == false)
                     {
                         //If the thread is running, nudge it out of the event
-                        if (_BufferedSendsThread.ThreadState == ThreadState.Running)
+                        if (_BufferedThreadEvent != null)
                         {
                             _BufferedThreadEvent.Set();
                         }
@@ -405,6 +405,8 @@ namespace Transact.Communications.TCP
 					  // batching on again does not restart it.
 					  if (_BufferedSendsThread.ThreadState == ThreadState.Unstarted)
 					  {
+						  _BufferedThreadEvent = new AutoResetEvent(false);
+						  _BufferedPackets = new MemoryStream();
 						  _BufferedSendsThread.Start();
 					  }
 				  }
@@ -492,12 +494,6 @@ namespace Transact.Communications.TCP
 
 		internal void BufferedSendsThreadProc()
 		{
-      // The event and stream are created on this thread, so sends made before it runs would find
-      // no buffer.
-      _BufferedThreadEvent = new AutoResetEvent(false);
-
-      _BufferedPackets = new MemoryStream();
-
     	// Polls every millisecond; a Set on the event ends the loop.
     	while (!_BufferedThreadEvent.WaitOne(1))
 			{
