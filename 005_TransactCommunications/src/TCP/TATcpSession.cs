@@ -815,16 +815,17 @@ namespace Transact.Communications.TCP
 	    				
 		  				_Client.NoDelay = true;
 						
-						//Create a Session-Thread
-						_SocketReaderThread = new Thread( new ThreadStart(SocketReaderThreadProc));
-						_SocketReaderThread.Start();
-	    				
 						//Avoid Query if Disconnect Event Fired in the Middle of Connect!
 						if (_SessionStatus == SessionStatusEnums.CONNECTING)
 						{
 							_SessionStatus = SessionStatusEnums.CONNECTED;
 							if (OnSessionConnectedEventHandler != null) OnSessionConnectedEventHandler(this);
 						}
+
+						// The reader starts once the session is CONNECTED, or it would take the
+						// first packet for a closed connection.
+						_SocketReaderThread = new Thread( new ThreadStart(SocketReaderThreadProc));
+						_SocketReaderThread.Start();
 	    				
 					}
 				}
