@@ -1,7 +1,9 @@
 using System;
+using System.ComponentModel;
 using System.Net;
 using System.Net.Sockets;
 using System.Threading;
+using Transact.Collections;
 using Transact.Communications.TCP;
 using Transact.Utilities;
 using Transact.Utilities.Serialize;
@@ -37,10 +39,31 @@ namespace Transact.Example
                     Console.WriteLine("{0}: account {1} {2} {3} {4} {5} @ {6} ({7})", (msgID)orderPacket.PacketType, received.accountID,
                         received.buy ? "buys" : "sells", received.qty, received.symbol, received.orderType, received.price, received.orderStatus);
                     return 0;
+                case "collections":
+                    BindingListView<Trade> trades = new BindingListView<Trade>();
+                    trades.Add(new Trade("NQH7", "Sell", 2));
+                    trades.Add(new Trade("ESZ6", "Buy", 5));
+                    trades.Add(new Trade("NQH7", "Buy", 1));
+                    trades.Add(new Trade("ESZ6", "Sell", 4));
+                    trades.SortFields = "Symbol, Qty";
+                    Print("sorted by symbol and quantity", trades);
+                    Console.WriteLine("grouped by symbol:");
+                    foreach (AggregateView<Trade> group in trades.CreateAggregateView("Symbol", "Qty", "Qty").GetAggregateCollection(true))
+                        Console.WriteLine("  {0}: {1} trades, quantity {2}", group.FieldValue, group.Count, group.SummedField);
+                    ((IBindingListView)trades).Filter = "Side = \"Buy\"";
+                    Print("filtered to buys", trades);
+                    return 0;
                 default:
-                    Console.WriteLine("usage: Transact.Example tcp | order");
+                    Console.WriteLine("usage: Transact.Example tcp | order | collections");
                     return 1;
             }
+        }
+
+        static void Print(string title, BindingListView<Trade> trades)
+        {
+            Console.WriteLine(title + ":");
+            foreach (Trade trade in trades)
+                Console.WriteLine("  {0} {1} {2}", trade.Symbol, trade.Side, trade.Qty);
         }
 
         /// <summary>
@@ -73,5 +96,19 @@ namespace Transact.Example
             server.StopServer();
             return received;
         }
+    }
+
+    public class Trade
+    {
+        public Trade(string symbol, string side, int qty)
+        {
+            Symbol = symbol;
+            Side = side;
+            Qty = qty;
+        }
+
+        public string Symbol { get; set; }
+        public string Side { get; set; }
+        public int Qty { get; set; }
     }
 }
