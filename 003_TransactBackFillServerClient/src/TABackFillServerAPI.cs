@@ -218,7 +218,7 @@ namespace Transact.BackFillServer.Client
 
         public bool SendAsyncRequest(int contractID, long start, long end, int reqID)
         {
-            if (_Session.SessionStatus == SessionStatusEnums.SessionConnected)
+            if (_Session.SessionStatus == SessionStatusEnums.CONNECTED)
             {
                 BackFillCommon.RequestPacket pkt = new BackFillCommon.RequestPacket();
                 pkt.contractID = contractID;
@@ -243,7 +243,7 @@ namespace Transact.BackFillServer.Client
         }
         public bool SendAsyncRequest(int contractID, long start, long end, int ticksInBar, int reqID)
         {
-            if (_Session.SessionStatus == SessionStatusEnums.SessionConnected)
+            if (_Session.SessionStatus == SessionStatusEnums.CONNECTED)
             {
                 BackFillCommon.RequestPacket pkt = new BackFillCommon.RequestPacket();
                 pkt.contractID = contractID;
@@ -268,7 +268,7 @@ namespace Transact.BackFillServer.Client
         }
         public bool SendSyncRequest(int contractID, long start, long end, int reqID)
         {
-            if (_Session.SessionStatus == SessionStatusEnums.SessionConnected)
+            if (_Session.SessionStatus == SessionStatusEnums.CONNECTED)
             {
                 BackFillCommon.RequestPacket pkt = new BackFillCommon.RequestPacket();
                 pkt.contractID = contractID;
@@ -303,7 +303,7 @@ namespace Transact.BackFillServer.Client
         }
         public bool SendSyncRequest(int contractID, long start, long end, int ticksinBar, int reqID)
         {
-            if (_Session.SessionStatus == SessionStatusEnums.SessionConnected)
+            if (_Session.SessionStatus == SessionStatusEnums.CONNECTED)
             {
                 BackFillCommon.RequestPacket pkt = new BackFillCommon.RequestPacket();
                 pkt.contractID = contractID;
@@ -339,7 +339,7 @@ namespace Transact.BackFillServer.Client
 
         public bool SendAsyncRequest(BackFillServerRequestTypes requestType, int contractID, long start, long end, int reqID)
         {
-            if (_Session.SessionStatus == SessionStatusEnums.SessionConnected)
+            if (_Session.SessionStatus == SessionStatusEnums.CONNECTED)
             {
                 BackFillCommon.RequestPacket pkt = new BackFillCommon.RequestPacket();
                 pkt.contractID = contractID;
@@ -364,7 +364,7 @@ namespace Transact.BackFillServer.Client
         }
         public bool SendSyncRequest(BackFillServerRequestTypes requestType, int contractID, long start, long end, int reqID)
         {
-            if (_Session.SessionStatus == SessionStatusEnums.SessionConnected)
+            if (_Session.SessionStatus == SessionStatusEnums.CONNECTED)
             {
                 BackFillCommon.RequestPacket pkt = new BackFillCommon.RequestPacket();
                 pkt.contractID = contractID;
@@ -411,7 +411,7 @@ namespace Transact.BackFillServer.Client
         public bool ConnectToBackFillServer()
         {
             _ResponseHolderCollection.Clear();
-            if (_Session.ConnectToServer() == SessionStatusEnums.SessionConnected)
+            if (_Session.ConnectToServer() == SessionStatusEnums.CONNECTED)
             {
                 return true;
             }
@@ -421,7 +421,7 @@ namespace Transact.BackFillServer.Client
         {
             get
             {
-                return _Session.SessionStatus == SessionStatusEnums.SessionConnected ? true : false;
+                return _Session.SessionStatus == SessionStatusEnums.CONNECTED ? true : false;
             }
         }
     }

@@ -3,6 +3,8 @@ using System.ComponentModel;
 using System.Net;
 using System.Net.Sockets;
 using System.Threading;
+using Transact.BackFillServer.Client;
+using Transact.BackfillServer.Common;
 using Transact.Collections;
 using Transact.Communications.TCP;
 using Transact.Utilities;
@@ -53,10 +55,49 @@ namespace Transact.Example
                     ((IBindingListView)trades).Filter = "Side = \"Buy\"";
                     Print("filtered to buys", trades);
                     return 0;
+                case "backfill":
+                    return BackFill(args[1], int.Parse(args[2]));
                 default:
-                    Console.WriteLine("usage: Transact.Example tcp | order | collections");
+                    Console.WriteLine("usage: Transact.Example tcp | order | collections | backfill host port");
                     return 1;
             }
+        }
+
+        /// <summary>
+        /// One sync request for the day's one-minute bars of contract 1, then one async request for
+        /// its ticks.
+        /// </summary>
+        static int BackFill(string host, int port)
+        {
+            const long start = 20261215000000, end = 20261215235959;
+            TABackFillServerAPI api = new TABackFillServerAPI(host, port);
+            ManualResetEvent connected = new ManualResetEvent(false), ended = new ManualResetEvent(false);
+            api.OnServerConnected += () => connected.Set();
+            if (!api.ConnectToBackFillServer() || !connected.WaitOne(10000))
+            {
+                Console.WriteLine("no back-fill server at {0}:{1}", host, port);
+                return 1;
+            }
+
+            api.OnMinBarCallBack += (id, bars) =>
+            {
+                BackFillCommon.TransferMinBar bar = bars.Peek();
+                Console.WriteLine("request {0}: {1} bars, first {2} O {3} H {4} L {5} C {6} V {7}", id, bars.Count, bar.time, bar.open, bar.high, bar.low, bar.close, bar.volume);
+            };
+            api.SendSyncRequest(1, start, end, 1);
+
+            api.OnRequestStarted += (id, type, count, chunk) => Console.WriteLine("request {0}: {1} {2} in chunks of {3}", id, count, type, chunk);
+            api.OnTicksCallBack += (id, ticks) =>
+            {
+                BackFillCommon.TransferTick tick = ticks.Peek();
+                Console.WriteLine("request {0}: chunk of {1} ticks, first {2} {3} x {4}", id, ticks.Count, tick.time, tick.price, tick.volume);
+            };
+            api.OnRequestEnded += (id, type) => ended.Set();
+            api.SendAsyncRequest(1, start, end, 0, 2);
+            ended.WaitOne(10000);
+            // The API has no disconnect, and its session's reader thread would keep the process up.
+            Environment.Exit(0);
+            return 0;
         }
 
         static void Print(string title, BindingListView<Trade> trades)
