@@ -478,6 +478,7 @@ namespace ChatRoom
 						break;
 					}
 
+					case "System.Byte":
 					case "Byte":
 					{
 						byte aByte = Conversions.ToByte(Setting);
@@ -488,6 +489,7 @@ namespace ChatRoom
 						break;
 					}
 
+					case "System.Char":
 					case "Char":
 					{
 						char aChar = Conversions.ToChar(Setting);
@@ -566,7 +568,7 @@ namespace ChatRoom
 					if (ValueString.IndexOf("\r\n") != -1)
 					{
 						fileOutput = indent + "[TextBlock String \"" + nameString + "\"]\r\n";
-						fileOutput += ValueString;
+						fileOutput += ValueString + "\r\n";
 						fileOutput = fileOutput + indent + "[End TextBlock]\r\n";
 					}
 					else
