@@ -42,6 +42,9 @@ namespace ChatRoom {
             // AutoSize makes the PictureBox take the image's size, so Height and Width below are
             // the sheet's pixel size.
             _pb.SizeMode = PictureBoxSizeMode.AutoSize;
+            // Mono's PictureBox takes its image's size only in its parent's layout, and this one
+            // has no parent.
+            _pb.Size = _pb.Image.Size;
             _iconsize = IconSize;
             // Rounds to the nearest whole cell. A 330 px tall sheet of 32 px icons gives 10 rows.
             // A zero icon size makes the ratio infinite or NaN, and the checked cast then throws
@@ -55,6 +58,7 @@ namespace ChatRoom {
             _pb = new PictureBox();
             _pb.Image = img;
             _pb.SizeMode = PictureBoxSizeMode.AutoSize;
+            _pb.Size = _pb.Image.Size;
             _iconsize = IconSize;
             _Rows = checked((int) Math.Round((double) _pb.Height / (double) _iconsize.Height));
             _Cols = checked((int) Math.Round((double) _pb.Width / (double) _iconsize.Width));

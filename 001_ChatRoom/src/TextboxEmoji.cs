@@ -42,9 +42,9 @@ namespace ChatRoom
 			Normal
 		}
 
-		private object is_regional(int codepoint)
+		private bool is_regional(int codepoint)
 		{
-			return true;
+			return codepoint >= 0x1F1E6 && codepoint <= 0x1F1FF;
 		}
 
 		/// <summary>
@@ -397,7 +397,8 @@ namespace ChatRoom
 		/// <summary>
 		/// Starts at SelectionStart. A plain character reports nothing. On a low surrogate, it
 		/// steps back to the high surrogate. The reported string is the high surrogate plus the low
-		/// surrogates that follow it. Empty text never enters the loop.
+		/// surrogates that follow it, or the whole flag for a regional indicator. Empty text never
+		/// enters the loop.
 		/// </summary>
 		public void raise_emoji()
 		{
@@ -417,6 +418,17 @@ namespace ChatRoom
 							do {
 								next_offset += 1;
 							} while (next_offset < pd && utf16_type(Conversions.ToChar(this.Text.Substring(next_offset, 1))) == enumUTF16Type.Mid);
+							// A flag is two regional indicators. Counted from the start of a run of
+							// them, every other one begins a flag and takes the next one with it.
+							if (is_regional(char.ConvertToUtf32(this.Text, pos))) {
+								int run = pos;
+								while (run >= 2 && char.IsHighSurrogate(this.Text[run - 2]) && is_regional(char.ConvertToUtf32(this.Text, run - 2)))
+									run -= 2;
+								pos -= (pos - run) % 4;
+								next_offset = pos + 2;
+								if (next_offset + 1 < pd && is_regional(char.ConvertToUtf32(this.Text, next_offset)))
+									next_offset += 2;
+							}
 							//'## Perform the emoji click event
 							emoji = this.Text.Substring(pos, next_offset - pos);
 							// Copied to a local so that the null check and the call see the same
