@@ -80,7 +80,8 @@ namespace ChatRoom
             {
                 if (!this._Painting)
                 {
-                    this.Select(this._SuspendIndex != 0, this._SuspendLength != 0);
+                    this.SelectionStart = this._SuspendIndex;
+                    this.SelectionLength = this._SuspendLength;
                     SendMessage(this.Handle, EM_SETSCROLLPOS, 0, ref this._ScrollPoint);
                     SendMessage(this.Handle, EM_SETEVENTMASK, 0, this._EventMask);
                     SendMessage(this.Handle, WM_SETREDRAW, 1, IntPtr.Zero);
