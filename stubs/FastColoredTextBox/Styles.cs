@@ -48,7 +48,6 @@ namespace FastColoredTextBoxNS
     /// </summary>
     public enum StyleIndex
     {
-        None = 0,
         All = -1
     }
 }
