@@ -56,6 +56,24 @@ namespace Transact.Tests
         }
 
         [Fact]
+        public void TcpKeepAliveTurnsOnAndOff()
+        {
+            int port = Net.FreePort();
+            var sessions = new BlockingCollection<TATcpSession>();
+            TATcpServer server = Net.StartServer(port, sessions, new BlockingCollection<TcpRawPacket>());
+            TATcpSession client = new TATcpSession("127.0.0.1", port, 4096);
+            Assert.Equal(SessionStatusEnums.CONNECTED, client.ConnectToServer());
+            Socket socket = client._Client.Client;
+
+            client.SetTCPKeepAlive(5000, 1000, true);
+            Assert.NotEqual(0, (int)socket.GetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive));
+            client.SetTCPKeepAlive(0, 0, false);
+            Assert.Equal(0, (int)socket.GetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive));
+            client.CloseConnectToServer();
+            server.StopServer();
+        }
+
+        [Fact]
         public void ReaderJoinsSplitPacketsAndSplitsJoinedOnes()
         {
             int port = Net.FreePort();

@@ -285,10 +285,10 @@ namespace Transact.Communications.TCP
 
       if (!turnOn)
       {
-        _Client.Client.SetSocketOption(SocketOptionLevel.Tcp, SocketOptionName.KeepAlive, 0);
+        _Client.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive, 0);
         return;
       }
-      _Client.Client.SetSocketOption(SocketOptionLevel.Tcp, SocketOptionName.KeepAlive, 1);
+      _Client.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.KeepAlive, 1);
                 
       var ms = new MemoryStream();
       var bw = new BinaryWriter(ms);
