@@ -79,6 +79,8 @@ namespace Transact.Communications.UDP
 				_remoteEndpoint = tempRemote;
 
 				OnOnUDPPacketReceived ( _inboundUDP ); 
+
+				_serverSocket.BeginReceiveFrom(_inboundUDP, 0, _inboundUDP.Length, System.Net.Sockets.SocketFlags.None, ref _remoteEndpoint, new AsyncCallback(OnUPDReceive), _remoteEndpoint );
 			}
 			catch ( Exception ex )
 			{
