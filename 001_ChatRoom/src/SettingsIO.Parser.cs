@@ -43,7 +43,10 @@ namespace ChatRoom
 						subFields.Add(element);
 					}
 					else if (element.GetField(lines[i]))
+					{
+						element.SubFields = new ConfigElement[0];
 						subFields.Add(element);
+					}
 				}
 				SubFields = subFields.ToArray();
 				return i + 1;

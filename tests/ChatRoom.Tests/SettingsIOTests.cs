@@ -31,6 +31,12 @@ namespace ChatRoom.Tests
         public Inner Inner { get; set; } = new Inner();
     }
 
+    public class LogSettings
+    {
+        public Font LogFont { get; set; }
+        public int Port { get; set; }
+    }
+
     public class SettingsIOTests
     {
         static string TempFile()
@@ -82,6 +88,19 @@ namespace ChatRoom.Tests
             Assert.Equal(new Point(10, -20), read.Location);
             Assert.Equal(3, read.Inner.Depth);
             Assert.Equal("deep", read.Inner.Label);
+        }
+
+        [Fact]
+        public void NullFontIsLeftAndLaterPropertiesStillRead()
+        {
+            string file = TempFile();
+            LogSettings saved = new LogSettings { LogFont = new Font(FontFamily.GenericMonospace, 9f), Port = 4242 };
+            Assert.True(new SettingsIO(file, saved, "Log").WriteFile());
+
+            LogSettings read = new LogSettings();
+            Assert.True(new SettingsIO(file, read, "Log").ReadFile());
+            Assert.Null(read.LogFont);
+            Assert.Equal(4242, read.Port);
         }
 
         [Fact]
