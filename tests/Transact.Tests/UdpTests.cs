@@ -49,29 +49,17 @@ namespace Transact.Tests
             Assert.True(client.Start());
             Assert.Equal(3, server.Send(new byte[] { 7, 8, 9 }));
             Assert.Equal(new byte[] { 7, 8, 9 }, new ArraySegment<byte>(Net.Take(atClient), 0, 3));
-            client.Stop();
-            server.Dispose();
-        }
 
-        [Fact]
-        public void DirectServerHearsEachSolicitAndAnswersTheLast()
-        {
-            int port = Net.FreePort();
-            var atServer = new BlockingCollection<int>();
+            // The server keeps listening, and answers whoever solicited last.
             var atSecond = new BlockingCollection<byte[]>();
-            TAUDPDirectServer server = new TAUDPDirectServer("127.0.0.1", "127.0.0.1", port, 8192, 1);
-            server.OnUDPPacketReceived += (s, data) => atServer.Add(BitConverter.ToInt32(data, 0));
-            TAUDPDirectClient first = new TAUDPDirectClient("127.0.0.1", port);
             TAUDPDirectClient second = new TAUDPDirectClient("127.0.0.1", port);
             second.OnNewPacketEventHandler += (s, p) => atSecond.Add(p);
-
-            first.SendSolicitedUDPPacket(1, false);
-            Assert.Equal(1, Net.Take(atServer));
             second.SendSolicitedUDPPacket(2, false);
             Assert.Equal(2, Net.Take(atServer));
             Assert.True(second.Start());
             Assert.Equal(2, server.Send(new byte[] { 5, 6 }));
             Assert.Equal(new byte[] { 5, 6 }, new ArraySegment<byte>(Net.Take(atSecond), 0, 2));
+            client.Stop();
             second.Stop();
             server.Dispose();
         }
