@@ -305,8 +305,9 @@ namespace ChatRoom
 			BlockDesc blockDesc = new BlockDesc();
 			blockDesc.Start = place;
 			blockDesc.End = place;
-			// List.BinarySearch assumes the list is sorted by the ordering BlockDesc defines, but
-			// entries are appended in the order they are found.
+			// Entries are appended in the order they are found, so they are sorted by the ordering
+			// BlockDesc defines before the binary search.
+			blockDescs.Sort();
 			int index = blockDescs.BinarySearch(blockDesc);
 			if (index >= 0) {
 				return blockDescs[index];
@@ -451,8 +452,9 @@ namespace ChatRoom
 
 		private void TextboxEmoji_KeyPressed(object sender, KeyPressEventArgs e)
 		{
-			//'clear link blockDescs if keypressed
+			//'rebuild link blockDescs from the whole text if keypressed, as typing moves the links
 			blockDescs = new List<BlockDesc>();
+			TextboxEmoji_TextChanged(this, new TextChangedEventArgs(Range));
 		}
 	}
 }

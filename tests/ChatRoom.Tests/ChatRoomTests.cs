@@ -58,18 +58,26 @@ namespace ChatRoom.Tests
             Point smiley = form.txtLog.PlaceToPoint(new Place(6, 0));
             Assert.Equal(Color.Red.ToArgb(), shot.GetPixel(smiley.X + 3, smiley.Y + 3).ToArgb());
 
-            // Started here, the link's text names a program under the working folder.
+            // Started here, a link's text names a program under the working folder.
             string folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString());
-            string program = Path.Combine(folder, "http:/example.com/x");
-            Directory.CreateDirectory(Path.GetDirectoryName(program));
-            File.WriteAllText(program, "#!/bin/sh\necho started >> " + folder + "/log\n");
-            System.Diagnostics.Process.Start("chmod", "+x " + program).WaitForExit();
+            foreach (string link in new[] { "example.com/x", "www.a.example/y" })
+            {
+                string program = Path.Combine(folder, "http:/" + link);
+                Directory.CreateDirectory(Path.GetDirectoryName(program));
+                File.WriteAllText(program, "#!/bin/sh\necho started >> " + folder + "/" + link.Substring(0, 3) + "\n");
+                System.Diagnostics.Process.Start("chmod", "+x " + program).WaitForExit();
+            }
             string current = Environment.CurrentDirectory;
             Environment.CurrentDirectory = folder;
             try
             {
                 Ui.Click(form.txtLog, new Place(12, 0));
-                Ui.PumpUntil(() => File.Exists(folder + "/log"));
+                Ui.PumpUntil(() => File.Exists(folder + "/exa"));
+                // Typed links stay clickable, a www link too though it is found after the http one.
+                foreach (char c in "www.a.example/y http://b.example/z")
+                    Ui.Raise(form.txtInput, "OnKeyPress", new KeyPressEventArgs(c));
+                Ui.Click(form.txtInput, new Place(2, 0));
+                Ui.PumpUntil(() => File.Exists(folder + "/www"));
             }
             finally
             {
