@@ -6,6 +6,7 @@ using System.Diagnostics;
 using System.ComponentModel;
 using System.Drawing;
 using System.IO;
+using System.Globalization;
 
 namespace ChatRoom
 {
@@ -253,6 +254,8 @@ namespace ChatRoom
 		{
 			// Writing needs a file name, a name and an object. Reading also needs the file to
 			// exist, and a read-only file turns writing off.
+			mRd = false;
+			mWr = false;
 			if (!string.IsNullOrEmpty(m_Filename) & !string.IsNullOrEmpty(m_Name) & m_TopLevel != null)
 			{
 				mWr = true;
@@ -403,7 +406,7 @@ namespace ChatRoom
 					case "System.Drawing.Font":
 					{
 						Font f0 = (Font)Setting;
-						ValueString = TypeDescriptor.GetConverter(f0).ConvertToString(f0);
+						ValueString = TypeDescriptor.GetConverter(f0).ConvertToInvariantString(f0);
 						TypeString = "[" + Setting.GetType().Name + "]";
 						break;
 					}
@@ -413,7 +416,7 @@ namespace ChatRoom
 					case "System.UInt16":
 					{
 						ValueString = Conversions.ToString(Conversions.ToInteger(Setting)) ?? "";
-						TypeString = "[Int32]";
+						TypeString = "[" + Setting.GetType().Name + "]";
 						break;
 					}
 
@@ -447,10 +450,12 @@ namespace ChatRoom
 						break;
 					}
 
+					case "System.Double":
 					case "Double":
+					case "System.Single":
 					case "Single":
 					{
-						ValueString = Conversions.ToString(Conversions.ToDouble(Setting)) ?? "";
+						ValueString = Conversions.ToDouble(Setting).ToString("R", CultureInfo.InvariantCulture);
 						TypeString = "[" + Setting.GetType().Name + "]";
 						break;
 					}
@@ -471,9 +476,9 @@ namespace ChatRoom
 					case "System.DateTime":
 					{
 						var aDate = Conversions.ToDate(Setting);
-						// Dates are stored as OLE Automation numbers and read back with
-						// DateTime.FromOADate.
-						ValueString = Conversions.ToString(aDate.ToOADate()) ?? "";
+						// Dates are stored as OLE Automation numbers, with a point whatever the
+						// culture, and read back with DateTime.FromOADate.
+						ValueString = aDate.ToOADate().ToString(CultureInfo.InvariantCulture);
 						TypeString = "[" + Setting.GetType().Name + "]";
 						break;
 					}
@@ -555,7 +560,7 @@ namespace ChatRoom
 						if ((convertObj.CanConvertFrom(typeof(string)) & convertObj.CanConvertTo(typeof(string))))
 						{
 							TypeString = "[" + Setting.GetType().FullName + "]";
-							ValueString = Conversions.ToString(convertObj.ConvertTo(Setting, typeof(string)));
+							ValueString = convertObj.ConvertToInvariantString(Setting);
 						}
 
 						break;
@@ -613,7 +618,7 @@ namespace ChatRoom
 				{
 					// Font is rebuilt from the converter string written by WriteSetting, not from
 					// its properties.
-					Setting = TypeDescriptor.GetConverter(typeof(Font)).ConvertFromString(Source.Value);
+					Setting = TypeDescriptor.GetConverter(typeof(Font)).ConvertFromInvariantString(Source.Value);
 					return;
 				}
 
@@ -825,7 +830,7 @@ namespace ChatRoom
 								if (sType != null)
 								{
 									var convertObj = TypeDescriptor.GetConverter(sType);
-									Setting = convertObj.ConvertFrom(aCfg.Value);
+									Setting = convertObj.ConvertFromInvariantString(aCfg.Value);
 								}
 
 								break;

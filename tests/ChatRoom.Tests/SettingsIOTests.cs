@@ -1,7 +1,9 @@
 using System;
 using System.Drawing;
+using System.Globalization;
 using System.IO;
 using System.Linq;
+using System.Threading;
 using Xunit;
 
 namespace ChatRoom.Tests
@@ -16,6 +18,7 @@ namespace ChatRoom.Tests
     {
         public int Port { get; set; }
         public short Retries { get; set; }
+        public ushort Channel { get; set; }
         public long Size { get; set; }
         public bool Enabled { get; set; }
         public double Ratio { get; set; }
@@ -47,9 +50,12 @@ namespace ChatRoom.Tests
         [Fact]
         public void WrittenSettingsReadBackIntoAFreshObject()
         {
+            // Saved and read where a comma is the decimal separator.
+            CultureInfo culture = Thread.CurrentThread.CurrentCulture;
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
             Settings saved = new Settings
             {
-                Port = 8080, Retries = -7, Size = 1234567890123, Enabled = true, Ratio = 2.75, Scale = 0.5f,
+                Port = 8080, Retries = -7, Channel = 65000, Size = 1234567890123, Enabled = true, Ratio = 2.75, Scale = 0.5f,
                 Started = new DateTime(2026, 12, 16, 9, 30, 15), Level = 200, Mark = 'Z', Title = "hello world",
                 One = new[] { "solo" }, Three = new[] { "a", "b b", "c" },
                 Font = new Font(FontFamily.GenericMonospace, 12f, FontStyle.Bold), Location = new Point(10, -20),
@@ -72,6 +78,7 @@ namespace ChatRoom.Tests
             Assert.True(new SettingsIO(file, read, "Main").ReadFile());
             Assert.Equal(8080, read.Port);
             Assert.Equal(-7, read.Retries);
+            Assert.Equal(65000, read.Channel);
             Assert.Equal(1234567890123, read.Size);
             Assert.True(read.Enabled);
             Assert.Equal(2.75, read.Ratio);
@@ -88,6 +95,7 @@ namespace ChatRoom.Tests
             Assert.Equal(new Point(10, -20), read.Location);
             Assert.Equal(3, read.Inner.Depth);
             Assert.Equal("deep", read.Inner.Label);
+            Thread.CurrentThread.CurrentCulture = culture;
         }
 
         [Fact]
@@ -138,6 +146,9 @@ namespace ChatRoom.Tests
             File.SetAttributes(file, FileAttributes.ReadOnly);
             Assert.False(new SettingsIO(file, settings, "Main").WriteFile());
             Assert.Equal("kept", File.ReadAllText(file));
+            SettingsIO moved = new SettingsIO(file, settings, "Main");
+            moved.Filename = TempFile();
+            Assert.False(moved.ReadFile());
 
             SettingsIO noFile = new SettingsIO(settings, "Main");
             Assert.False(noFile.WriteFile());
