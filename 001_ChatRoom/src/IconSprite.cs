@@ -190,7 +190,7 @@ namespace ChatRoom {
             int height = Convert.ToInt32(Scale * _iconsize.Height * checked(EndRowCol - StartRowCol));
             Bitmap tab = new Bitmap(width, height);
             Rectangle destination = new Rectangle(0, 0, tab.Size.Width, tab.Size.Height);
-            Rectangle source = new Rectangle(new Point(0, checked(StartRowCol * _iconsize.Height)), _pb.Size);
+            Rectangle source = new Rectangle(0, checked(StartRowCol * _iconsize.Height), _pb.Width, checked(_iconsize.Height * (EndRowCol - StartRowCol)));
             Graphics g = Graphics.FromImage(tab);
             g.DrawImage(_pb.Image, destination, source, GraphicsUnit.Pixel);
             g.Dispose();
