@@ -112,7 +112,7 @@ namespace ChatRoom
                 AllWindows = sendMessage.FindParentWindow("TeamViewer", 0, "#32770", 1, 0);
                 if (AllWindows.Count > 0)
                 {
-                    for (int j = 1, loopTo = AllWindows.Count - 1; j <= loopTo; j++)
+                    for (int j = 1, loopTo = AllWindows.Count; j <= loopTo; j++)
                     {
                             clshWndSendMessage.WindowDetails win = (clshWndSendMessage.WindowDetails)AllWindows[j];
                             var hwnd = win.hWnd;
