@@ -61,6 +61,9 @@ namespace Transact.BackFillServer.Client
 
         private void _Session_OnSessionDisconnectEventHandler(TATcpSession sender, DisconnectArgs reason)
         {
+            //Release the waiters of requests the lost connection ends
+            for (int i = 0; i < _ResponseHolderCollection.Count; i++)
+                _ResponseHolderCollection[i].RequestEvent.Set();
             if (OnServerDisConnected != null)
                 OnServerDisConnected(reason.Reason);
         }
@@ -84,7 +87,8 @@ namespace Transact.BackFillServer.Client
                     }
                     else
                     {
-                        BackFillResponseHolder pendingRequest = _ResponseHolderCollection.GetFirstItem("UserDefined", startPacket.reqPacket.userDefID);
+                        //The oldest request with this id that the server has not started yet
+                        BackFillResponseHolder pendingRequest = _ResponseHolderCollection.GetItemCollection("ServerID", 0).GetFirstItem("UserDefined", startPacket.reqPacket.userDefID);
                         pendingRequest.ServerID = startPacket.reqPacket.serverID;
                     }
 
@@ -106,7 +110,8 @@ namespace Transact.BackFillServer.Client
 
                     if (_ResponseHolderCollection.Exists("ServerID", endPacket.reqPacket.serverID))
                     {
-                        BackFillResponseHolder pendingRequest = _ResponseHolderCollection.GetFirstItem("UserDefined", endPacket.reqPacket.userDefID);
+                        BackFillResponseHolder pendingRequest = _ResponseHolderCollection.GetFirstItem("ServerID", endPacket.reqPacket.serverID);
+                        _ResponseHolderCollection.Remove(pendingRequest);
                         pendingRequest.RequestEvent.Set();
                     }
                    
@@ -289,8 +294,10 @@ namespace Transact.BackFillServer.Client
                 if (_Session.SendBytes((Int16)BackFillClientPacketTypes.BackFillRequest, reqPacket) <= 0)
                     return false;
 
-                //Wait for the end event of our request
+                //Wait for the end event of our request, or the loss of the connection
                 holder.RequestEvent.WaitOne();
+                if (!IsConnected)
+                    return false;
 
                 if (OnMinBarCallBack != null)
                 {
@@ -324,8 +331,10 @@ namespace Transact.BackFillServer.Client
                 if (_Session.SendBytes((Int16)BackFillClientPacketTypes.BackFillRequest, reqPacket) <= 0)
                     return false;
 
-                //Wait for the end event of our request
+                //Wait for the end event of our request, or the loss of the connection
                 holder.RequestEvent.WaitOne();
+                if (!IsConnected)
+                    return false;
 
                 if (OnTicksCallBack != null)
                 {
@@ -385,8 +394,10 @@ namespace Transact.BackFillServer.Client
                 if (_Session.SendBytes((Int16)BackFillClientPacketTypes.BackFillRequest, reqPacket) <= 0)
                     return false;
 
-                //Wait for the end event of our request
+                //Wait for the end event of our request, or the loss of the connection
                 holder.RequestEvent.WaitOne();
+                if (!IsConnected)
+                    return false;
 
                 if (requestType == BackFillServerRequestTypes.Ticks)
                 {

@@ -5,6 +5,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Threading;
+using System.Threading.Tasks;
 using Transact.BackfillServer.Common;
 using Transact.BackFillServer.Client;
 using Transact.Communications.TCP;
@@ -75,6 +76,10 @@ namespace Transact.Tests
             Assert.Equal(Expected("T", 3), ticks[1]);
             Assert.True(api.SendSyncRequest(BackFillServerRequestTypes.MinBars, 3, Start, End, 4));
             Assert.Equal(Expected("B", 3), bars[1]);
+            // The same request id again gets its own records.
+            Task<bool> again = Task.Run(() => api.SendSyncRequest(1, Start, End, 1));
+            Assert.True(again.Wait(10000) && again.Result);
+            Assert.Equal(Expected("B", 1), bars[2]);
         }
 
         [Fact]
@@ -121,6 +126,20 @@ namespace Transact.Tests
             _Server.Kill();
             Assert.NotEmpty(Net.Take(reasons));
             Assert.False(api.IsConnected);
+
+            // A connection lost during a synchronous request ends it as failed.
+            var sessions = new BlockingCollection<TATcpSession>();
+            var packets = new BlockingCollection<TcpRawPacket>();
+            int port = Net.FreePort();
+            TATcpServer server = Net.StartServer(port, sessions, packets);
+            api = new TABackFillServerAPI("127.0.0.1", port);
+            Assert.True(api.ConnectToBackFillServer());
+            Task<bool> request = Task.Run(() => api.SendSyncRequest(1, Start, End, 9));
+            Net.Take(packets);
+            Net.Take(sessions).CloseConnectToServer();
+            Assert.True(request.Wait(10000));
+            Assert.False(request.Result);
+            server.StopServer();
         }
 
         [Fact]
