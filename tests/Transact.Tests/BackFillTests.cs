@@ -134,9 +134,10 @@ namespace Transact.Tests
             TATcpServer server = Net.StartServer(port, sessions, packets);
             api = new TABackFillServerAPI("127.0.0.1", port);
             Assert.True(api.ConnectToBackFillServer());
+            TATcpSession session = Net.Take(sessions);
             Task<bool> request = Task.Run(() => api.SendSyncRequest(1, Start, End, 9));
             Net.Take(packets);
-            Net.Take(sessions).CloseConnectToServer();
+            session.CloseConnectToServer();
             Assert.True(request.Wait(10000));
             Assert.False(request.Result);
             server.StopServer();
