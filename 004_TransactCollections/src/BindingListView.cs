@@ -256,8 +256,8 @@ namespace Transact.Collections
             m_SortDescriptions = null;
             m_SortProperty = null;
 
-            // Items are restored from the snapshot, so items added or removed while sorted or
-            // filtered are lost here.
+            // Items are restored from the snapshot, which follows the items added and removed
+            // while sorted or filtered.
             Clear();
 
             lock (m_MapLocker)
@@ -444,7 +444,7 @@ namespace Transact.Collections
         {
             // Only a sorted list holds a snapshot to restore; an unsorted list is left untouched.
             if (!m_Sorted) return;
-            // Clear and the re-adds go through the overridden InsertItem and RemoveItem, so change
+            // Clear and the re-adds go through the overridden ClearItems and InsertItem, so change
             // handlers and aggregate groups are rebuilt as items come back.
             this.Clear();
             lock (m_MapLocker)
@@ -493,12 +493,15 @@ namespace Transact.Collections
                 m_OriginalCollection.AddRange(this);
             }
              
+            if (property == null)
+                throw new TAException("Field: " + prop + " Not Contained in Container.");
+
             List<T> tempList;
             lock (m_MapLocker)
             {
-                // The current items are copied first because Clear empties the list being
-                // iterated.
-                tempList = new List<T>(this);
+                // Each filter starts from the snapshot of all items, not from the items an earlier
+                // filter left; the loop walks a copy of it.
+                tempList = new List<T>(m_OriginalCollection);
                 Clear();
 
                 foreach (T item in tempList)
@@ -512,6 +515,9 @@ namespace Transact.Collections
                     }
                 }
             }
+            // The snapshot is in the order before any sort, so a sort in effect is applied again.
+            if (m_Sorted)
+                ApplySortInternal(m_Sortcomparer);
         }
 
         #endregion
@@ -557,6 +563,10 @@ namespace Transact.Collections
                 lock (m_MapLocker)
                 {
                     base.InsertItem(index, item);
+                    // While a sort or filter holds a snapshot, items added to the list join it, so
+                    // removing the sort or filter keeps them.
+                    if (m_OriginalCollection.Count > 0 && !m_OriginalCollection.Contains(item))
+                        m_OriginalCollection.Add(item);
                 }
 
                 // With sorted inserts the whole list is re-sorted after each add, so the item does
@@ -636,10 +646,24 @@ namespace Transact.Collections
             lock (m_MapLocker)
             {
                 base.RemoveItem(index);
+                m_OriginalCollection.Remove(item);
             }
 
             RemoveFromAggrigateView(item);
              
+        }
+        /// <summary>
+        /// Clearing, also by a sort or filter, detaches each item's change handlers and takes it
+        /// out of its aggregate group, as RemoveItem does.
+        /// </summary>
+        protected override void ClearItems()
+        {
+            foreach (T item in this.Items)
+            {
+                RemoveItemExtracted(item);
+                RemoveFromAggrigateView(item);
+            }
+            base.ClearItems();
         }
         /// <summary>
         /// Reinforces support for ObjectChanged Event
@@ -973,10 +997,13 @@ namespace Transact.Collections
         /// </summary>
         public static BindingListView<T> DeSerializeList(System.IO.Stream stream)
         {
-            // Stream input must be a MemoryStream; the length is read first, so an empty stream
-            // returns an empty list.
-            if (stream.Length > 0)
-                return new BindingListView<T>((List<T>)Serializers.DeSerialize((stream as System.IO.MemoryStream).ToArray()));
+            // A MemoryStream is read whole, any other stream from its position to its end; an
+            // empty stream returns an empty list.
+            System.IO.MemoryStream memory = stream as System.IO.MemoryStream;
+            if (memory == null)
+                stream.CopyTo(memory = new System.IO.MemoryStream());
+            if (memory.Length > 0)
+                return new BindingListView<T>((List<T>)Serializers.DeSerialize(memory.ToArray()));
             else
                 return new BindingListView<T>();
         }

@@ -68,6 +68,9 @@ namespace Transact.Tests
             Assert.Equal("cdbea", Names(list));
             Assert.Throws<TAException>(() => list.SortFields = "Qty, Colour");
             Assert.Equal("cdbea", Names(list));
+            list.SortedInserts = false;
+            ((IBindingList)list).RemoveSort();
+            Assert.Equal("dacbe", Names(list));
         }
 
         [Fact]
@@ -77,6 +80,8 @@ namespace Transact.Tests
             ((IBindingListView)list).Filter = "Group = \"A\"";
             Assert.Equal("ab", Names(list));
             Assert.False(((IBindingList)list).AllowNew);
+            ((IBindingListView)list).Filter = "Group = \"B\"";
+            Assert.Equal("dc", Names(list));
             ((IBindingListView)list).RemoveFilter();
             Assert.Equal("dacb", Names(list));
         }
@@ -108,6 +113,9 @@ namespace Transact.Tests
             Assert.Equal(new object[] { "A", "B" }, groups.Select(g => g.FieldValue));
             Assert.Equal(new[] { 8.0, 3.0 }, groups.Select(g => g.SummedField));
             Assert.Equal("ba", Names(groups[0].AggregatedItems));
+            view.SortFields = "Name";
+            ((IBindingList)view).RemoveSort();
+            Assert.Equal(new[] { 8.0, 3.0 }, groups.Select(g => g.SummedField));
 
             Assert.Equal("B", view.GetAggregateCollectionItems("FieldValue", SelectionCrit.EQ, "B").Single().FieldValue);
             Assert.Equal("A", view.GetAggregateCollectionItems("FieldValue", SelectionCrit.NE, "B").Single().FieldValue);
@@ -134,6 +142,18 @@ namespace Transact.Tests
             list[2].Qty = 9;
             Assert.Equal(ListChangedType.ItemChanged, seen.ListChangedType);
             Assert.Equal(2, seen.NewIndex);
+
+            // An item a filter drops is no longer watched, and one put back is watched once.
+            Item d = list[0];
+            ((IBindingListView)list).Filter = "Group = \"A\"";
+            int changes = 0;
+            list.ListChanged += (s, e) => changes++;
+            d.Qty = 7;
+            Assert.Equal(0, changes);
+            ((IBindingListView)list).RemoveFilter();
+            changes = 0;
+            d.Qty = 8;
+            Assert.Equal(1, changes);
         }
 
         [Fact]
@@ -143,6 +163,10 @@ namespace Transact.Tests
             byte[] bytes = list.SerializeList();
             Assert.Equal("dacb", Names(BindingListView<Item>.DeSerializeList(bytes)));
             Assert.Equal("dacb", Names(BindingListView<Item>.DeSerializeList(new MemoryStream(bytes))));
+            string file = Path.GetTempFileName();
+            File.WriteAllBytes(file, bytes);
+            using (FileStream stream = File.OpenRead(file))
+                Assert.Equal("dacb", Names(BindingListView<Item>.DeSerializeList(stream)));
             BindingListView<Item> fromXml = BindingListView<Item>.DeSerializeXML(list.SerializeToXML());
             Assert.Equal("dacb", Names(fromXml));
             Assert.Equal(5, fromXml[1].Qty);
