@@ -42,17 +42,44 @@ namespace Transact.Tests
                 client.SendBytes(i, new byte[] { i });
             for (byte i = 10; i < 13; i++)
                 Assert.Equal(new byte[] { i }, Net.Take(atServer).PacketData);
+            // Batching turned on again after its loop ended, and a part of a buffer.
+            client.UseBufferedSends = false;
+            Net.WaitFor(() => !client._BufferedSendsThread.IsAlive);
+            client.UseBufferedSends = true;
+            client.SendBytes(13, new byte[] { 0, 1, 2, 3 }, 1, 2);
+            Assert.Equal(new byte[] { 1, 2 }, Net.Take(atServer).PacketData);
 
+            // A session closed on purpose does not reconnect.
             DisconnectArgs reason = null;
             serverSide.OnSessionDisconnectEventHandler += (s, r) => reason = r;
+            client.Reconnect = true;
             client.CloseConnectToServer();
             Net.WaitFor(() => reason != null);
             Assert.Equal(TcpErrorCodes.SocketClosed, reason.ErrorCode);
             Assert.Equal(0, atServer.Count);
+            TATcpSession again;
+            Assert.False(sessions.TryTake(out again, 1000));
 
             server.StopServer();
             Assert.False(server.ListnerStarted);
             Assert.Throws<SocketException>(() => new TcpClient("127.0.0.1", port));
+        }
+
+        [Fact]
+        public void ServerGoesOnAcceptingAfterAConnectHandlerThrows()
+        {
+            int port = Net.FreePort();
+            var sessions = new BlockingCollection<TATcpSession>();
+            TATcpServer server = Net.StartServer(port, sessions, new BlockingCollection<TcpRawPacket>());
+            int calls = 0;
+            server.OnServerSessionConnectedEventHandler += s => { if (Interlocked.Increment(ref calls) == 1) throw new System.InvalidOperationException(); };
+            using (new TcpClient("127.0.0.1", port))
+            using (new TcpClient("127.0.0.1", port))
+            {
+                Net.Take(sessions);
+                Net.Take(sessions);
+            }
+            server.StopServer();
         }
 
         [Fact]
@@ -101,6 +128,11 @@ namespace Transact.Tests
                 Assert.Equal(new byte[] { 0xD, 0xE, 0xF }, c.PacketData);
             }
             server.StopServer();
+
+            // A reader laid over a new buffer reads that buffer and hands back what follows.
+            TcpRawPacketReader reader = new TcpRawPacketReader(16);
+            Assert.Equal(new byte[] { 9 }, reader.NewPacket(new byte[] { 1, 2, 0, 0xA, 0xB, 9 }, 6));
+            Assert.Equal(new byte[] { 0xA, 0xB }, reader.DataBuffer);
         }
     }
 }

@@ -96,9 +96,10 @@ namespace Transact.Communications.TCP
             // throw and ends the loop.
             while (_ListnerStarted)
             {
+                TcpClient socket = null;
                 try
                 {
-                    TcpClient socket = _Listener.AcceptTcpClient();
+                    socket = _Listener.AcceptTcpClient();
                     WireSessionID sessionInfo = new WireSessionID(_SessionIDGenerator.GetRandomNumber);
                     TATcpSession tcpSession = new TATcpSession(socket, _ReceiveBufferSize, sessionInfo.SessionID);
                     // The session number is sent before any handler runs, so the client learns it
@@ -112,9 +113,14 @@ namespace Transact.Communications.TCP
                 catch (Exception ex)
                 {
                     _LastExceptionMessage = ex.Message;
-                    _ListnerStarted = false;
-                    // Signals StopServer, which waits on this event.
-                    _ListnerThreadEvent.Set();
+                    // A client that fails, or a connect handler that throws, costs only that
+                    // client; a failed accept ends the loop.
+                    if (socket == null)
+                    {
+                        _ListnerStarted = false;
+                        // Signals StopServer, which waits on this event.
+                        _ListnerThreadEvent.Set();
+                    }
                 }
             }
 

@@ -401,8 +401,10 @@ namespace Transact.Communications.TCP
 				  else
 				  {
 					  _UseBufferedSends = value;
-					  // Only an unstarted thread is started; once the loop has exited, turning
-					  // batching on again does not restart it.
+					  // A Thread can only be started once, so a batching loop that has exited is
+					  // replaced by a new thread.
+					  if (_BufferedSendsThread.ThreadState == ThreadState.Stopped)
+						  _BufferedSendsThread = new Thread(new ThreadStart (BufferedSendsThreadProc));
 					  if (_BufferedSendsThread.ThreadState == ThreadState.Unstarted)
 					  {
 						  _BufferedThreadEvent = new AutoResetEvent(false);
@@ -432,6 +434,9 @@ namespace Transact.Communications.TCP
       }
       else
       {
+        // A keep-alive loop that has exited is replaced, as a Thread can only be started once.
+        if (!old && (_SendKeepAliveThread.ThreadState == ThreadState.Stopped))
+          _SendKeepAliveThread = new Thread(new ThreadStart (SendKeepAliveThreadProc));
         if (!old && (_SendKeepAliveThread.ThreadState == ThreadState.Unstarted))
         {
           _SendKeepAliveThread.Start();
@@ -701,14 +706,17 @@ namespace Transact.Communications.TCP
 		{
 			int reads;
 			TcpRawPacketReader reader = new TcpRawPacketReader(ReceiveBufferSize);
+			// A close replaces the client, and a reconnect starts a reader of its own, so this
+			// reader ends with the client it started on.
+			TcpClient client = _Client;
 
-			while (_SessionStatus != SessionStatusEnums.DISCONNECTED)
+			while (_SessionStatus != SessionStatusEnums.DISCONNECTED && client == _Client)
 			{
 				try
 				{
 					// A zero-byte read means the peer closed the connection and leads to the
 					// disconnect branch.
-					reads = _Client.Client.Receive(reader.ReceiveBuffer, ReceiveBufferSize, SocketFlags.None);
+					reads = client.Client.Receive(reader.ReceiveBuffer, ReceiveBufferSize, SocketFlags.None);
 					if (reads > 0 && _SessionStatus == SessionStatusEnums.CONNECTED)
 					{
 							try
@@ -804,11 +812,11 @@ namespace Transact.Communications.TCP
 				_SessionStatus = SessionStatusEnums.CONNECTING;
 				try
 				{
-					// Only the first resolved address is tried.
+					// Only the first resolved IPv4 address is tried, as the client is IPv4.
 					IPAddress[] addresses = Dns.GetHostAddresses(ServerAddress);
 					if (addresses.Length >= 1)
 					{
-						IPEndPoint ep = new IPEndPoint(addresses[0], ServerPort);
+						IPEndPoint ep = new IPEndPoint(Array.Find(addresses, a => a.AddressFamily == AddressFamily.InterNetwork), ServerPort);
 
 						//Use Blocking sockets to connect..
 						_Client.Connect(ep);
@@ -862,13 +870,18 @@ namespace Transact.Communications.TCP
 			if (_SessionStatus != SessionStatusEnums.DISCONNECTED)
 			{
 				DisconnectArgs da = new DisconnectArgs("Connection Closed", TcpErrorCodes.SocketClosed);
+				// A session closed on purpose does not reconnect.
+				bool reconnect = _Reconnect;
+				_Reconnect = false;
 				FireDisconnectEvent(da);
+				_Reconnect = reconnect;
 			}
 		}
 
 
 		public void Dispose()
 		{
+			_Reconnect = false;
 			DisconnectArgs da = new DisconnectArgs("Connection Closed", TcpErrorCodes.SocketClosed);
 			FireDisconnectEvent(da);
 			SetKeepAlivePackets(false);
@@ -927,8 +940,10 @@ namespace Transact.Communications.TCP
 
 		public int SendBytes(short packetType, byte[] buffer, int offset, int length)
 		{
-			// Offset and length are ignored; the whole buffer is sent.
-			return SendPacket(_packetWriter.CreatePacketFromBytes(packetType, buffer));
+			// Only the bytes from offset up to offset + length are sent.
+			byte[] part = new byte[length];
+			Buffer.BlockCopy(buffer, offset, part, 0, length);
+			return SendPacket(_packetWriter.CreatePacketFromBytes(packetType, part));
 		}
 
 

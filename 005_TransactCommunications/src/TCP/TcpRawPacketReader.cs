@@ -188,6 +188,7 @@ namespace Transact.Communications.TCP
 			this._LastHeaderPosition = 0;
 			this._LastBufferPosition = 0;
 			this._BytesLeftToRead = 0;
+			Buffer.BlockCopy(buffer, 0, this._ReceiveBuffer, 0, length);
 			return Append(length);
 		}
 

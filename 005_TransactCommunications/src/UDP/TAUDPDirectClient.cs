@@ -62,8 +62,8 @@ namespace Transact.Communications.UDP
         }
 
         /// <summary>
-        /// The remote name must resolve to at least one address and only the first is used; an
-        /// empty result makes the indexing throw.
+        /// The remote name must resolve to at least one IPv4 address and only the first is used;
+        /// without one the endpoint constructor throws.
         /// </summary>
         private void Init()
         {
@@ -73,11 +73,12 @@ namespace Transact.Communications.UDP
             _Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, 1);
             _Client.SendBufferSize = _BufferSize;
             IPAddress[] iaSocketAddress = Dns.GetHostAddresses(_remoteAddress);
-            // The local endpoint takes the first local address and reuses the remote port.
+            // The local endpoint takes the first local IPv4 address and reuses the remote port;
+            // the socket is IPv4, so both ends take the first IPv4 address of their name.
             IPHostEntry thisHost = Dns.GetHostEntry(Dns.GetHostName());
-            IPEndPoint ep = new IPEndPoint(iaSocketAddress[0], _connectionPort);
+            IPEndPoint ep = new IPEndPoint(Array.Find(iaSocketAddress, a => a.AddressFamily == AddressFamily.InterNetwork), _connectionPort);
             _HostIPEndPoint = (EndPoint)ep;
-            IPEndPoint ep1 = new IPEndPoint(thisHost.AddressList[0], _connectionPort);
+            IPEndPoint ep1 = new IPEndPoint(Array.Find(thisHost.AddressList, a => a.AddressFamily == AddressFamily.InterNetwork), _connectionPort);
             _LocalIPEndPoint = (EndPoint)ep1;
         }
 
@@ -94,22 +95,35 @@ namespace Transact.Communications.UDP
             try
             {
                 // After Stop closes the socket the pending receive ends with
-                // ObjectDisposedException; returning here ends the receive chain.
-                _Client.EndReceive(ar);
+                // ObjectDisposedException; returning here ends the receive chain. The datagram is
+                // handed on cut to the bytes received.
+                Array.Resize(ref byteData, _Client.EndReceiveFrom(ar, ref _HostIPEndPoint));
+                if (OnNewPacketEventHandler != null)
+                    OnNewPacketEventHandler(this, byteData);
             }
             catch (ObjectDisposedException)
             {
                 return;
             }
-            if (OnNewPacketEventHandler != null)
-                OnNewPacketEventHandler(this, byteData);
+            catch (SocketException)
+            {
+                // A datagram too long for the buffer, or a reset from an earlier send, loses only
+                // that datagram.
+            }
             // A fresh buffer is allocated so the array already handed to listeners is not
             // overwritten by the next packet.
             byteData = new byte[1024];
             // ReceiveFrom rewrites _HostIPEndPoint with the sender's address, so later sends go to
             // whoever sent last.
-            _Client.BeginReceiveFrom(byteData, 0, byteData.Length, SocketFlags.None,
-                ref _HostIPEndPoint, new AsyncCallback(onReceive), _HostIPEndPoint);
+            try
+            {
+                _Client.BeginReceiveFrom(byteData, 0, byteData.Length, SocketFlags.None,
+                    ref _HostIPEndPoint, new AsyncCallback(onReceive), _HostIPEndPoint);
+            }
+            catch (ObjectDisposedException)
+            {
+                // Stop closed the socket.
+            }
         }
 
         #endregion
@@ -117,8 +131,8 @@ namespace Transact.Communications.UDP
         #region Public Methods
 
         /// <summary>
-        /// Returns false only if arming the first receive throws; the outcome of later receives is
-        /// not reported.
+        /// Returns false only if binding or arming the first receive throws; the outcome of later
+        /// receives is not reported. A socket that has not sent yet is bound to the local endpoint.
         /// </summary>
         public bool Start()
         {
@@ -127,12 +141,15 @@ namespace Transact.Communications.UDP
             {
                 _Connected = true;
 
+                if (!_Client.IsBound)
+                    _Client.Bind(_LocalIPEndPoint);
                 _Client.BeginReceiveFrom(byteData, 0, byteData.Length, SocketFlags.None,
                     ref _HostIPEndPoint, new AsyncCallback(onReceive), _HostIPEndPoint);
             }
             catch
             {
                 Success = false;
+                _Connected = false;
             }
             return Success;
         }

@@ -44,7 +44,7 @@ namespace Transact.Communications.UDP
 				_inboundUDP = new byte[1024];
 
 				IPHostEntry localhost = Dns.GetHostEntry(localBindAddress);
-				IPEndPoint localEndpoint = new IPEndPoint(localhost.AddressList[0],connectionPort);
+				IPEndPoint localEndpoint = new IPEndPoint(Array.Find(localhost.AddressList, a => a.AddressFamily == AddressFamily.InterNetwork),connectionPort);
 								
 				_serverSocket = new Socket (AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp); 
 
@@ -63,6 +63,8 @@ namespace Transact.Communications.UDP
 			catch ( Exception ex )
 			{
 				OnOnUDPServerError( ex.Message );
+				// No handler can be subscribed yet, so the caller gets the failure.
+				throw;
 			}			
 			
 		}
@@ -74,11 +76,13 @@ namespace Transact.Communications.UDP
 				IPEndPoint sender = new IPEndPoint(IPAddress.Any, 0);				
 				EndPoint tempRemote = (EndPoint) sender; 				
 
-				_serverSocket.EndReceiveFrom(ar, ref tempRemote);
+				int received = _serverSocket.EndReceiveFrom(ar, ref tempRemote);
 
 				_remoteEndpoint = tempRemote;
 
-				OnOnUDPPacketReceived ( _inboundUDP ); 
+				byte[] data = new byte[received];
+				Buffer.BlockCopy(_inboundUDP, 0, data, 0, received);
+				OnOnUDPPacketReceived ( data ); 
 
 				_serverSocket.BeginReceiveFrom(_inboundUDP, 0, _inboundUDP.Length, System.Net.Sockets.SocketFlags.None, ref _remoteEndpoint, new AsyncCallback(OnUPDReceive), _remoteEndpoint );
 			}
@@ -186,7 +190,9 @@ namespace Transact.Communications.UDP
 
 			try
 			{				
-				num = _serverSocket.SendTo( data, _remoteEndpoint );
+				// Until a datagram arrives, sends go to RemoteAddress and ConnectionPort.
+				EndPoint target = ((IPEndPoint)_remoteEndpoint).Port != 0 ? _remoteEndpoint : new IPEndPoint(Array.Find(Dns.GetHostAddresses(_remoteAddress), a => a.AddressFamily == AddressFamily.InterNetwork), _connectionPort);
+				num = _serverSocket.SendTo( data, target );
 
 				if ( num > 0 )
 				{						

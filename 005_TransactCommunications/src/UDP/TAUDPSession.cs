@@ -90,7 +90,7 @@ namespace Transact.Communications.UDP
                     if (_IpAddress.Length >= 1)
                     {
                         // bind connection
-                        IPEndPoint localEp = new IPEndPoint(Dns.GetHostAddresses(_BindAddress)[0], _ServerPort);
+                        IPEndPoint localEp = new IPEndPoint(Array.Find(Dns.GetHostAddresses(_BindAddress), a => a.AddressFamily == AddressFamily.InterNetwork), _ServerPort);
                         _Client.Client.Bind(localEp);
                         IPEndPoint groupEP = new IPEndPoint(_IpAddress[0], _ServerPort);
 
@@ -143,10 +143,11 @@ namespace Transact.Communications.UDP
                 try
                 {
                     // Throws if ConnectToServer never resolved an address; the empty catch
-                    // swallows that and the finally still marks the session DISCONNECTED.
+                    // swallows that and the finally still closes the socket and marks the
+                    // session DISCONNECTED.
                     _Client.DropMulticastGroup(_IpAddress[0]);
-                    // Skipped when FireDisconnectEvent has already set DISCONNECTED, so in that
-                    // path the socket is left open.
+                    // Skipped when FireDisconnectEvent has already set DISCONNECTED; Shutdown
+                    // throws on an unconnected socket. The finally closes the socket either way.
                     if (_SessionStatus != SessionStatusEnums.DISCONNECTED)
                     {
                         _Client.Client.Shutdown(SocketShutdown.Both);
@@ -160,6 +161,7 @@ namespace Transact.Communications.UDP
 			}
 			finally
 			{
+				_Client.Client.Close();
 				_SessionStatus = SessionStatusEnums.DISCONNECTED;
 			}
 		}
