@@ -117,6 +117,8 @@ namespace Transact.Communications.TCP
                     // client; a failed accept ends the loop.
                     if (socket == null)
                     {
+                        // The listener is stopped here too, as StopServer skips a stopped loop.
+                        _Listener.Stop();
                         _ListnerStarted = false;
                         // Signals StopServer, which waits on this event.
                         _ListnerThreadEvent.Set();

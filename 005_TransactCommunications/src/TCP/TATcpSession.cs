@@ -237,9 +237,8 @@ namespace Transact.Communications.TCP
 			get 
 			{
       	TimeSpan ts = _LastActivity.Subtract(_ConnectionStarted);
-        // With no activity since the start the span is zero, so this divides by zero and yields
-        // NaN or infinity, unlike the receive figure which guards the zero count.
-        return (double) (_PacketsSent/ts.TotalSeconds);
+        // With nothing sent the figure is 0, as for the receive figure.
+        return (_PacketsSent > 0 ? (double) (_PacketsSent/ts.TotalSeconds) : 0);
 			} 
 		}
 
@@ -527,6 +526,11 @@ namespace Transact.Communications.TCP
 					}
 					catch (Exception generalException)
 					{
+						// A failed flush loses the batch, so it counts as failed and ends the
+						// session as a failed direct send does.
+						_PacketsSentFailed++;
+						DisconnectArgs da = new DisconnectArgs(generalException, "General Exepction Caught", TcpErrorCodes.SocketSendException);
+						FireDisconnectEvent(da);
 					}
 				}
 		      else
@@ -618,7 +622,9 @@ namespace Transact.Communications.TCP
       }
 		  finally
 		  {
-				// Always leaves a fresh client, because a closed TcpClient cannot connect again.
+				// Always leaves a fresh client, because a closed TcpClient cannot connect again;
+				// the old one is closed even when Shutdown threw.
+				_Client.Close();
 				_Client = new TcpClient();
 				_Client.ReceiveBufferSize = _ReceiveBufferSize;
 				_Client.SendBufferSize = _ReceiveBufferSize;
@@ -887,6 +893,7 @@ namespace Transact.Communications.TCP
 			SetKeepAlivePackets(false);
 			UseBufferedSends = false;
 			CloseConnectToServer();
+			_Client.Close();
 		}
 
 
