@@ -83,7 +83,7 @@ namespace Transact.Communications.TCP
             _SessionIDGenerator = new AtomicRandNumGenerator();
             // The server's own session number comes from the same generator that numbers client
             // sessions.
-            _ServerSessionID = (new WireSessionID(_SessionIDGenerator.GetRandomNumber)).SessionID;
+            _ServerSessionID = _SessionIDGenerator.GetRandomNumber;
         }
 
         #endregion
@@ -96,26 +96,26 @@ namespace Transact.Communications.TCP
             // throw and ends the loop.
             while (_ListnerStarted)
             {
-                TcpClient socket = null;
+                TcpClient client = null;
                 try
                 {
-                    socket = _Listener.AcceptTcpClient();
+                    client = _Listener.AcceptTcpClient();
                     WireSessionID sessionInfo = new WireSessionID(_SessionIDGenerator.GetRandomNumber);
-                    TATcpSession tcpSession = new TATcpSession(socket, _ReceiveBufferSize, sessionInfo.SessionID);
+                    TATcpSession tcpSession = new TATcpSession(client, _ReceiveBufferSize, sessionInfo.SessionID);
                     // The session number is sent before any handler runs, so the client learns it
                     // before the application touches the session.
                     tcpSession.SendBytes((short)ReservedPacketTypes.SessionID, sessionInfo.ToArray());
                     if (OnServerSessionConnectedEventHandler != null)
                         OnServerSessionConnectedEventHandler(tcpSession);
                     if(OnServerClientConnectedEventHandler != null)
-                        OnServerClientConnectedEventHandler(socket);
+                        OnServerClientConnectedEventHandler(client);
                 }
                 catch (Exception ex)
                 {
                     _LastExceptionMessage = ex.Message;
                     // A client that fails, or a connect handler that throws, costs only that
                     // client; a failed accept ends the loop.
-                    if (socket == null)
+                    if (client == null)
                     {
                         // The listener is stopped here too, as StopServer skips a stopped loop.
                         _Listener.Stop();
@@ -196,9 +196,9 @@ namespace Transact.Communications.TCP
         {
             try
             {
-                TcpClient socket = _Listener.EndAcceptTcpClient(result);
+                TcpClient client = _Listener.EndAcceptTcpClient(result);
                 WireSessionID sessionInfo = new WireSessionID(_SessionIDGenerator.GetRandomNumber);
-                TATcpSession tcpSession = new TATcpSession(socket, _ReceiveBufferSize, sessionInfo.SessionID);
+                TATcpSession tcpSession = new TATcpSession(client, _ReceiveBufferSize, sessionInfo.SessionID);
                 tcpSession.SendBytes((short)ReservedPacketTypes.SessionID, sessionInfo.ToArray());
                 // Re-armed before the handlers run, so a slow handler does not hold up the next
                 // connection.
@@ -206,7 +206,7 @@ namespace Transact.Communications.TCP
                 if (OnServerSessionConnectedEventHandler != null)
                     OnServerSessionConnectedEventHandler(tcpSession);
                 if (OnServerClientConnectedEventHandler != null)
-                    OnServerClientConnectedEventHandler(socket);
+                    OnServerClientConnectedEventHandler(client);
             }
             catch (Exception ex)
             {

@@ -238,7 +238,7 @@ namespace Transact.Communications.TCP
 			{
       	TimeSpan ts = _LastActivity.Subtract(_ConnectionStarted);
         // With nothing sent the figure is 0, as for the receive figure.
-        return (_PacketsSent > 0 ? (double) (_PacketsSent/ts.TotalSeconds) : 0);
+        return (_PacketsSent > 0 ? _PacketsSent/ts.TotalSeconds : 0);
 			} 
 		}
 
@@ -248,7 +248,7 @@ namespace Transact.Communications.TCP
       get 
       {
       	TimeSpan ts = _LastActivity.Subtract(_ConnectionStarted);
-        return (_PacketsReceived > 0 ? (double)(_PacketsReceived/ts.TotalSeconds) : 0);
+        return (_PacketsReceived > 0 ? _PacketsReceived/ts.TotalSeconds : 0);
       } 
     }
 
@@ -259,7 +259,7 @@ namespace Transact.Communications.TCP
       get 
       {
       	TimeSpan ts = _LastActivity.Subtract(_ConnectionStarted);
-        return ((_PacketsReceived + _PacketsSent) > 0 ? (double)((_PacketsReceived + _PacketsSent)/ts.TotalSeconds) : 0);
+        return ((_PacketsReceived + _PacketsSent) > 0 ? (_PacketsReceived + _PacketsSent)/ts.TotalSeconds : 0);
       } 
     }
 
@@ -554,9 +554,9 @@ namespace Transact.Communications.TCP
 			TcpRawPacketWriter trpw = new TcpRawPacketWriter();
 			byte[] byteBuffer = new byte[0];
 
-			// Type 254 with an empty payload is the keep-alive packet; the receiving side drops it
-			// without raising a packet event.
-			TcpRawPacket trp = trpw.CreatePacketFromBytes(254, byteBuffer);
+			// A KeepAlive packet has an empty payload; the receiving side drops it without raising a
+			// packet event.
+			TcpRawPacket trp = trpw.CreatePacketFromBytes((int)ReservedPacketTypes.KeepAlive, byteBuffer);
 
 			while (_SendKeepAlivePackets)
 			{
@@ -617,7 +617,7 @@ namespace Transact.Communications.TCP
           }
 
         }
-        catch (Exception ex)
+        catch (Exception)
         { }
       }
 		  finally

@@ -199,15 +199,15 @@ namespace Transact.Communications.TCP
 		///<returns>Bytes left over beyond the current packet.</returns>
 		public byte[] Append(int length)
 		{
-			byte[] temp = new byte[0];
+			byte[] leftOver = new byte[0];
 
 			if (!this._HaveHeader)
 			{
-				temp = ProcessHeader(length);
+				leftOver = ProcessHeader(length);
 			}
 			else
 			{
-				temp = ProcessDataBlock(length);
+				leftOver = ProcessDataBlock(length);
 			}
 
 			if (this._HaveHeader)
@@ -218,12 +218,12 @@ namespace Transact.Communications.TCP
 				}
 			}
 
-			return temp;
+			return leftOver;
 		}
 
 		private byte[] ProcessDataBlock(int length)
 		{
-			byte[] tempBlock1 = new byte[0];
+			byte[] leftOver = new byte[0];
 
 			// if the read length is the same number of bytes that we are looking for...
 			if (length == this._BytesLeftToRead)
@@ -231,7 +231,7 @@ namespace Transact.Communications.TCP
 				Buffer.BlockCopy(this._ReceiveBuffer, 0, this._PacketBuffer, this._LastBufferPosition, length);
 				this._LastBufferPosition = this._LastBufferPosition + length;
 				this._BytesLeftToRead = this._BytesLeftToRead - length;
-				return tempBlock1;
+				return leftOver;
 			}
 			// if the read length is greater than the number of bytes that we are
 			// looking for, then we have more data to look at, so read in what we need
@@ -239,11 +239,11 @@ namespace Transact.Communications.TCP
 			else if (length > this._BytesLeftToRead)
 			{
 				Buffer.BlockCopy(this._ReceiveBuffer, 0, this._PacketBuffer, this._LastBufferPosition, this._BytesLeftToRead);
-				tempBlock1 = new byte[length - this._BytesLeftToRead];
-				Buffer.BlockCopy(this._ReceiveBuffer, this._BytesLeftToRead, tempBlock1, 0, length - this._BytesLeftToRead);
+				leftOver = new byte[length - this._BytesLeftToRead];
+				Buffer.BlockCopy(this._ReceiveBuffer, this._BytesLeftToRead, leftOver, 0, length - this._BytesLeftToRead);
 				this._LastBufferPosition = this._LastBufferPosition + this._BytesLeftToRead;
 				this._BytesLeftToRead = this._BytesLeftToRead - this._BytesLeftToRead;
-				return tempBlock1;
+				return leftOver;
 			}
 			// if the length is less than what we need; then just read in the next 
 			// chunk and keep going.
@@ -252,14 +252,14 @@ namespace Transact.Communications.TCP
 				Buffer.BlockCopy(this._ReceiveBuffer, 0, this._PacketBuffer, this._LastBufferPosition, length);
 				this._LastBufferPosition = this._LastBufferPosition + length; 
 				this._BytesLeftToRead = this._BytesLeftToRead - length;
-				return tempBlock1;
+				return leftOver;
 			}
-			return tempBlock1;
+			return leftOver;
 		}
 
 		private byte[] ProcessHeader( int length )
 		{
-			byte[] tempBlock1 = new byte[0];
+			byte[] leftOver = new byte[0];
 			int remainder = 0;
 			int start = 0;
 
@@ -283,38 +283,38 @@ namespace Transact.Communications.TCP
 				this._HaveHeader = true;
 				this._Header = (TcpPacketHeader) Transact.Utilities.Serialize.Serializers.RawDeserialize(this._PacketHeader, typeof( TcpPacketHeader ));
 				this._BytesLeftToRead = this._Header._PacketSize;
-				this._PacketBuffer = new byte[(int)this._Header._PacketSize];
+				this._PacketBuffer = new byte[this._Header._PacketSize];
 
 				if ( remainder == this._BytesLeftToRead )
 				{
 					Buffer.BlockCopy(this._ReceiveBuffer, start, this._PacketBuffer, 0, this._BytesLeftToRead );
 					this._LastBufferPosition = this._BytesLeftToRead;
 					this._BytesLeftToRead = this._BytesLeftToRead - this._BytesLeftToRead ;					
-					return tempBlock1;
+					return leftOver;
 				}
 				else if ( remainder > this._BytesLeftToRead )
 				{
 					Buffer.BlockCopy(this._ReceiveBuffer, start, this._PacketBuffer, 0, this._BytesLeftToRead );
-					tempBlock1 = new byte[remainder - this._BytesLeftToRead];
+					leftOver = new byte[remainder - this._BytesLeftToRead];
 					this._LastBufferPosition = this._BytesLeftToRead;
 					remainder = remainder - this._BytesLeftToRead;
-					Buffer.BlockCopy (this._ReceiveBuffer, start + this._BytesLeftToRead, tempBlock1, 0, remainder);
+					Buffer.BlockCopy (this._ReceiveBuffer, start + this._BytesLeftToRead, leftOver, 0, remainder);
 					this._BytesLeftToRead = this._BytesLeftToRead - this._BytesLeftToRead ;					
-					return tempBlock1;
+					return leftOver;
 				}
 				else if ( remainder == 0 )
 				{
-					return tempBlock1;
+					return leftOver;
 				}
 				else if (remainder < this._BytesLeftToRead)
 				{
 					Buffer.BlockCopy(this._ReceiveBuffer, start, this._PacketBuffer, 0, remainder );
 					this._LastBufferPosition = remainder;
 					this._BytesLeftToRead = this._BytesLeftToRead - remainder;					
-					return tempBlock1;
+					return leftOver;
 				}
 			}
-			return tempBlock1;
+			return leftOver;
 		}
 
 		///<summary>
@@ -323,8 +323,7 @@ namespace Transact.Communications.TCP
 		///<returns></returns>
 		public override string ToString()
 		{
-			string tempStr = "PacketType(" + this._Header._PacketType + ") PacketSize(" + this._Header._PacketSize + ") BytesLeftToRead(" + this._BytesLeftToRead + ") HaveHeader(" + this._HaveHeader + ")";
-			return tempStr;
+			return "PacketType(" + this._Header._PacketType + ") PacketSize(" + this._Header._PacketSize + ") BytesLeftToRead(" + this._BytesLeftToRead + ") HaveHeader(" + this._HaveHeader + ")";
 		}
 	}
 }

@@ -76,10 +76,8 @@ namespace Transact.Communications.UDP
             // The local endpoint takes the first local IPv4 address and reuses the remote port;
             // the socket is IPv4, so both ends take the first IPv4 address of their name.
             IPHostEntry thisHost = Dns.GetHostEntry(Dns.GetHostName());
-            IPEndPoint ep = new IPEndPoint(Array.Find(iaSocketAddress, a => a.AddressFamily == AddressFamily.InterNetwork), _connectionPort);
-            _HostIPEndPoint = (EndPoint)ep;
-            IPEndPoint ep1 = new IPEndPoint(Array.Find(thisHost.AddressList, a => a.AddressFamily == AddressFamily.InterNetwork), _connectionPort);
-            _LocalIPEndPoint = (EndPoint)ep1;
+            _HostIPEndPoint = new IPEndPoint(Array.Find(iaSocketAddress, a => a.AddressFamily == AddressFamily.InterNetwork), _connectionPort);
+            _LocalIPEndPoint = new IPEndPoint(Array.Find(thisHost.AddressList, a => a.AddressFamily == AddressFamily.InterNetwork), _connectionPort);
         }
 
         #endregion
@@ -212,7 +210,7 @@ namespace Transact.Communications.UDP
             {
                 try
                 {
-                    int recv = _Client.ReceiveFrom(data, ref _HostIPEndPoint);
+                    _Client.ReceiveFrom(data, ref _HostIPEndPoint);
                     if (OnNewPacketEventHandler != null)
                         OnNewPacketEventHandler(this, data);
                 }

@@ -52,9 +52,7 @@ namespace Transact.Communications.UDP
 				
 				_serverSocket.Bind(localEndpoint);
 	
-				IPEndPoint sender = new IPEndPoint(IPAddress.Any, 0);								
-				
-				_remoteEndpoint = (EndPoint) sender;
+				_remoteEndpoint = new IPEndPoint(IPAddress.Any, 0);
 
 				_serverSocket.BeginReceiveFrom(_inboundUDP, 0, _inboundUDP.Length, System.Net.Sockets.SocketFlags.None, ref _remoteEndpoint, new AsyncCallback(OnUPDReceive), _remoteEndpoint );
 														
@@ -73,8 +71,7 @@ namespace Transact.Communications.UDP
 		{
 			try
 			{
-				IPEndPoint sender = new IPEndPoint(IPAddress.Any, 0);				
-				EndPoint tempRemote = (EndPoint) sender; 				
+				EndPoint tempRemote = new IPEndPoint(IPAddress.Any, 0);
 
 				int received = _serverSocket.EndReceiveFrom(ar, ref tempRemote);
 
