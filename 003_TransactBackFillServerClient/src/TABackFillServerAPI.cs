@@ -164,7 +164,7 @@ namespace Transact.BackFillServer.Client
             _Session.SendBytes((Int16)BackFillClientPacketTypes.ChunkAckRecieved, reqPacketData);
         }
 
-        private void Process1MinBars(BackFillResponseHolder reqPacket, byte[] data)
+        private void Process1MinBars(BackFillResponseHolder holder, byte[] data)
         {
             using (MemoryStream ms = new MemoryStream(data))
             using (BinaryReader br = new BinaryReader(ms))
@@ -174,18 +174,18 @@ namespace Transact.BackFillServer.Client
                 {
                     byte[] buffer = br.ReadBytes(chunkSize);
                     BackFillCommon.TransferMinBar bar = (BackFillCommon.TransferMinBar)Serializers.RawDeserialize(buffer, typeof(BackFillCommon.TransferMinBar));
-                    reqPacket.BarsCollection.Enqueue(bar);
+                    holder.BarsCollection.Enqueue(bar);
                 }
 
                 //Send the callback with all of the data we have
-                switch (reqPacket.ResultType)
+                switch (holder.ResultType)
                 {
                     case ResultTypes.Async:
                         if (OnMinBarCallBack != null)
                         {
-                            OnMinBarCallBack(reqPacket.UserDefined, reqPacket.BarsCollection);
+                            OnMinBarCallBack(holder.UserDefined, holder.BarsCollection);
                         }
-                        reqPacket.BarsCollection.Clear();
+                        holder.BarsCollection.Clear();
                         break;
                     default:
                         break;
@@ -193,7 +193,7 @@ namespace Transact.BackFillServer.Client
             }
         }
 
-        private void ProcessTicks(BackFillResponseHolder reqPacket, byte[] data)
+        private void ProcessTicks(BackFillResponseHolder holder, byte[] data)
         {
             using (MemoryStream ms = new MemoryStream(data))
             using (BinaryReader br = new BinaryReader(ms))
@@ -203,17 +203,17 @@ namespace Transact.BackFillServer.Client
                 {
                     byte[] buffer = br.ReadBytes(chunkSize);
                     BackFillCommon.TransferTick tick = (BackFillCommon.TransferTick)Serializers.RawDeserialize(buffer, typeof(BackFillCommon.TransferTick));
-                    reqPacket.TicksCollection.Enqueue(tick);
+                    holder.TicksCollection.Enqueue(tick);
                 }
 
-                switch (reqPacket.ResultType)
+                switch (holder.ResultType)
                 {
                     case ResultTypes.Async:
                         if (OnTicksCallBack != null)
                         {
-                            OnTicksCallBack(reqPacket.UserDefined, reqPacket.TicksCollection);
+                            OnTicksCallBack(holder.UserDefined, holder.TicksCollection);
                         }
-                        reqPacket.TicksCollection.Clear();
+                        holder.TicksCollection.Clear();
                         break;
                     default:
                         break;
@@ -432,7 +432,7 @@ namespace Transact.BackFillServer.Client
         {
             get
             {
-                return _Session.SessionStatus == SessionStatusEnums.CONNECTED ? true : false;
+                return _Session.SessionStatus == SessionStatusEnums.CONNECTED;
             }
         }
     }

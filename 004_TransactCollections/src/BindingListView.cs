@@ -303,7 +303,7 @@ namespace Transact.Collections
         /// </summary>
         bool System.ComponentModel.IBindingList.AllowNew
         {
-            get { return m_Filtered ? false : true; }
+            get { return !m_Filtered; }
         }
 
         /// <summary>
@@ -313,7 +313,7 @@ namespace Transact.Collections
         /// </summary>
         bool System.ComponentModel.IBindingList.AllowRemove
         {
-            get { return m_Filtered ? false : true; }
+            get { return !m_Filtered; }
         }
 
         #region Internal Methods
@@ -731,8 +731,7 @@ namespace Transact.Collections
             System.Reflection.ConstructorInfo Info = typeof(T).GetConstructor(Type.EmptyTypes);
             if (Info != null)
             {
-                T setter = (T)Info.Invoke(null);
-                return setter;
+                return (T)Info.Invoke(null);
             }
             else
             {
@@ -757,7 +756,7 @@ namespace Transact.Collections
             {
                 for (int i = 0; i < this.Count; i++)
                 {
-                    T setter = this[i];
+                    T item = this[i];
                     // Lookup here ignores case, unlike Exists and RemoveItems, which are
                     // case-sensitive.
                     PropertyDescriptor propDescriptor = m_PropertyCollection.Find(Field, true);
@@ -766,15 +765,15 @@ namespace Transact.Collections
                     {
                         case SelectionCrit.EQ:
                             // A null property value throws instead of being skipped.
-                            if (propDescriptor.GetValue(setter).Equals(key))
+                            if (propDescriptor.GetValue(item).Equals(key))
                             {
-                                return setter;
+                                return item;
                             }
                             break;
                         case SelectionCrit.NE:
-                            if (!propDescriptor.GetValue(setter).Equals(key))
+                            if (!propDescriptor.GetValue(item).Equals(key))
                             {
-                                return setter;
+                                return item;
                             }
                             break;
                     }
@@ -802,7 +801,7 @@ namespace Transact.Collections
             }
             // For a reference type T, a null result means no match; for value types found is never
             // null.
-            return found != null ? true : false;
+            return found != null;
         }
         /// <summary>
         /// Removes items based on a field/ key combo useful for Aggregate Views
@@ -813,14 +812,14 @@ namespace Transact.Collections
             {
                 for (int i = 0; i < this.Count; i++)
                 {
-                    T setter = this[i];
-                    PropertyDescriptor properydecriptor = m_PropertyCollection.Find(Field, false);
-                    if (properydecriptor == null) throw new TAException("Property: " + Field + " Not In Object");
+                    T item = this[i];
+                    PropertyDescriptor propDescriptor = m_PropertyCollection.Find(Field, false);
+                    if (propDescriptor == null) throw new TAException("Property: " + Field + " Not In Object");
                     // After each removal the scan restarts recursively, so every matching item is
                     // removed at the cost of one recursion level per match.
-                    if (properydecriptor.GetValue(setter).Equals(key))
+                    if (propDescriptor.GetValue(item).Equals(key))
                     {
-                        this.Remove(setter);
+                        this.Remove(item);
                         RemoveItems(Field, key);
 
                     }
@@ -846,21 +845,21 @@ namespace Transact.Collections
                 BindingListView<T> listItemView = new BindingListView<T>();
                 for (int i = 0; i < this.Count; i++)
                 {
-                    T setter = this[i];
+                    T item = this[i];
                     PropertyDescriptor propDesc = m_PropertyCollection.Find(field, false);
                     if(propDesc == null) throw new TAException("Property: " + field + " Not In Object");
                     switch (selectionCrit)
                     {
                         case SelectionCrit.EQ:
-                            if (propDesc.GetValue(setter).Equals(key))
+                            if (propDesc.GetValue(item).Equals(key))
                             {
-                                listItemView.Add(setter);
+                                listItemView.Add(item);
                             }
                             break;
                         case SelectionCrit.NE:
-                            if (!propDesc.GetValue(setter).Equals(key))
+                            if (!propDesc.GetValue(item).Equals(key))
                             {
-                                listItemView.Add(setter);
+                                listItemView.Add(item);
                             }
                             break;
                     }
@@ -883,8 +882,7 @@ namespace Transact.Collections
 
                 for (int i = 0; i < this.Count; i++)
                 {
-                    T setter = this[i];
-                    list.Add(setter);
+                    list.Add(this[i]);
                 }
             }
             return list;
@@ -902,8 +900,7 @@ namespace Transact.Collections
 
                 for (int i = 0; i < this.Count; i++)
                 {
-                    T setter = this[i];
-                    list.Add(setter);
+                    list.Add(this[i]);
                 }
                 return list;
             }
@@ -1069,15 +1066,7 @@ namespace Transact.Collections
         /// </summary>
         public static BindingListView<T> DeSerializeXML(string xml)
         {
-            MemoryStream stream = new MemoryStream();
-            StreamWriter wtr = new StreamWriter(stream);
-            wtr.WriteLine(xml);
-            wtr.Flush();
-            stream.Seek(0, SeekOrigin.Begin);
-            List<T> blvList = new List<T>();
-
-            // The XML text itself is deserialized; the stream built above is not used.
-            blvList = Serializers.DeSerializeXML(blvList.GetType(), xml) as List<T>;
+            List<T> blvList = Serializers.DeSerializeXML(typeof(List<T>), xml) as List<T>;
                                     
             return new BindingListView<T>(blvList);
         }
