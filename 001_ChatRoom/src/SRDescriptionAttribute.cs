@@ -6,11 +6,8 @@ namespace ChatRoom {
     /// </summary>
     [AttributeUsage(AttributeTargets.All)]
     internal class SRDescriptionAttribute : System.ComponentModel.DescriptionAttribute {
-        private bool ps;
-        
         public SRDescriptionAttribute(string description) : 
                 base(description) {
-            ps = false;
         }
         
         /// <summary>

@@ -139,8 +139,7 @@ namespace ChatRoom
 		{
 			get
 			{
-				string returnValue = m_Text;
-				return returnValue;
+				return m_Text;
 			}
 		}
 
@@ -152,8 +151,7 @@ namespace ChatRoom
 		{
 			get
 			{
-				ConfigElement returnValue = m_TopElement;
-				return returnValue;
+				return m_TopElement;
 			}
 		}
 
@@ -287,8 +285,7 @@ namespace ChatRoom
 		{
 			get
 			{
-				object returnValue = m_TopLevel;
-				return returnValue;
+				return m_TopLevel;
 			}
 			set
 			{
@@ -301,8 +298,7 @@ namespace ChatRoom
 		{
 			get
 			{
-				string returnValue = m_Filename;
-				return returnValue;
+				return m_Filename;
 			}
 			set
 			{
@@ -405,8 +401,8 @@ namespace ChatRoom
 				{
 					case "System.Drawing.Font":
 					{
-						Font f0 = (Font)Setting;
-						ValueString = TypeDescriptor.GetConverter(f0).ConvertToInvariantString(f0);
+						Font font = (Font)Setting;
+						ValueString = TypeDescriptor.GetConverter(font).ConvertToInvariantString(font);
 						TypeString = "[" + Setting.GetType().Name + "]";
 						break;
 					}
@@ -580,11 +576,11 @@ namespace ChatRoom
 					{
 						// Pads the type column so names line up: with k = 7, MaxType is 14, so
 						// "[Int32]" gets 7 spaces and "[Boolean]" gets 5. Never fewer than 4.
-						int MaxType1 = MaxType - TypeString.Length;
-						if (MaxType1 < 4)
-							MaxType1 = 4;
+						int padding = MaxType - TypeString.Length;
+						if (padding < 4)
+							padding = 4;
 
-						fileOutput = indent + TypeString + new string(' ', MaxType1) + nameString + " ; " + ValueString + "\r\n";
+						fileOutput = indent + TypeString + new string(' ', padding) + nameString + " ; " + ValueString + "\r\n";
 					}
 				}
 			}
@@ -723,10 +719,10 @@ namespace ChatRoom
 								string[] arrString = null;
 								int j = 0;
 
-								foreach (ConfigElement j1 in aCfg.SubFields)
+								foreach (ConfigElement line in aCfg.SubFields)
 								{
 									arrString = (string[])Utils.CopyArray(arrString, new string[j + 1]);
-									arrString[j] = j1.Value;
+									arrString[j] = line.Value;
 									j += 1;
 								}
 
@@ -782,7 +778,7 @@ namespace ChatRoom
 							case "System.Double":
 							case "Double":
 							{
-								Setting = (double)Conversion.Val(aCfg.Value);
+								Setting = Conversion.Val(aCfg.Value);
 								break;
 							}
 
@@ -797,8 +793,7 @@ namespace ChatRoom
 							case "DateTime":
 							case "Date":
 							{
-								var cDate = DateTime.FromOADate(Conversion.Val(aCfg.Value));
-								Setting = cDate;
+								Setting = DateTime.FromOADate(Conversion.Val(aCfg.Value));
 								break;
 							}
                             case "String":

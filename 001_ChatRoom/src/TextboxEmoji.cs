@@ -173,8 +173,7 @@ namespace ChatRoom
 			sprite.Load(ChatRoom.My.Resources.Resources.emoji_png_32, new Size(32, 32));
 			
 			string key;
-			JObject b;
-			int count = 0;
+			JObject cell;
 			object obj = JsonConvert.DeserializeObject(ChatRoom.My.Resources.Resources.emoji_json);
 
 			try {
@@ -188,16 +187,15 @@ namespace ChatRoom
 							string val = splits[i];
 							key += Unescape(Convert.ToUInt32(val, 16));
 						}
-						//'## Add emoticon as icon
+						// Add emoticon as icon
 						
-						b = (JObject) p.Value;
-						emoji_icons.Add(key, img((int) Math.Round(Conversion.Val(b["x"])), (int) Math.Round(Conversion.Val(b["y"]))));
+						cell = (JObject) p.Value;
+						emoji_icons.Add(key, img((int) Math.Round(Conversion.Val(cell["x"])), (int) Math.Round(Conversion.Val(cell["y"]))));
 
 						foreach (JToken o_emoticon in p.Value["emoticon"]) {
 							// Each emoticon maps to its own copy of the same cell image.
-							emoji_icons.Add(Conversions.ToString(((JValue) o_emoticon).Value), img((int) Math.Round(Conversion.Val(b["x"])), (int) Math.Round(Conversion.Val(b["y"]))));
+							emoji_icons.Add(Conversions.ToString(((JValue) o_emoticon).Value), img((int) Math.Round(Conversion.Val(cell["x"])), (int) Math.Round(Conversion.Val(cell["y"]))));
 						}
-						count += 1;
 					}
 				}
 
@@ -221,22 +219,19 @@ namespace ChatRoom
 			
 			//Add emoji to text
 			if (UpdateText == true) {
-				string tmp;
-				int count = 0;
+				string emoji;
 				object obj = JsonConvert.DeserializeObject(ChatRoom.My.Resources.Resources.emoji_json);
 				try {
 					foreach (JProperty o in ((JObject) obj).Properties()) {
 						if ((Category_Name == "" || Category_Name == o.Name)) {
 							foreach (JProperty p in o.Value) {
-								tmp = "";
+								emoji = "";
 								var splits = p.Name.Split('-');
-								var loopTo = splits.Length;
-								for (int i = 0; i < loopTo; i++) {
+								for (int i = 0; i < splits.Length; i++) {
 									string val = splits[i];
-									tmp += Unescape(Convert.ToUInt32(val, 16));
+									emoji += Unescape(Convert.ToUInt32(val, 16));
 								}
-								text = text + tmp;
-								count = count + 1;
+								text = text + emoji;
 							}
 						}
 					}
@@ -244,7 +239,7 @@ namespace ChatRoom
 				}
 			}
 			
-			//'## Set Emoticon
+			// Set Emoticon
 			style = new GifImageStyle(this);
 			// Shares the static table, so all instances draw from the same images.
 			style.ImagesByText = emoji_icons;
@@ -259,7 +254,7 @@ namespace ChatRoom
 		{
 			// Styles are cleared and then reapplied only on the changed range.
 			e.ChangedRange.ClearStyle(StyleIndex.All);
-			//'## Set Emoticon
+			// Set Emoticon
 			
 			foreach (var emoji in style.ImagesByText.Keys) {
 				// In the replacement, "$0" puts the matched character after a backslash.
@@ -267,7 +262,7 @@ namespace ChatRoom
 				e.ChangedRange.SetStyle(style, emoji_pattern);
 			}
 			
-			//'## Set link
+			// Set link
 			var linkRegex = new Regex(@"\b\({0,1}((http://www\.|http://|https://|ftp://)[^,""\s<)]*)\b", RegexOptions.IgnoreCase | RegexOptions.Compiled);
 			e.ChangedRange.SetStyle(linkStyle, linkRegex);
 			BlockDesc blockDesc;
@@ -325,13 +320,13 @@ namespace ChatRoom
 			Cursor = Cursors.IBeam;
 			lastPlace = PointToPlace(lastMouseCoord);
 			var p = PlaceToPoint(lastPlace);
-			var rect = default(Point);
-			rect.X = Math.Abs(p.X - lastMouseCoord.X);
-			rect.Y = Math.Abs(p.Y - lastMouseCoord.Y);
+			var distance = default(Point);
+			distance.X = Math.Abs(p.X - lastMouseCoord.X);
+			distance.Y = Math.Abs(p.Y - lastMouseCoord.Y);
 			bool needLastPlace = false;
 			// When the pointer is more than two characters away from the nearest place, no link is
 			// targeted. This stops clicks past the end of a line from opening one.
-			if (rect.X > CharWidth * 2 | rect.Y > CharHeight * 2)// mouse far away from selected symbol
+			if (distance.X > CharWidth * 2 | distance.Y > CharHeight * 2)// mouse far away from selected symbol
 				lastPlace = emptyPlace;// no highlight
 			else
 				needLastPlace = true;
@@ -348,7 +343,6 @@ namespace ChatRoom
 		{
 			var Link = GetDesc(lastPlace);
 			if (Link != null && !string.IsNullOrEmpty(Link.URL)) {
-				var range = new Range(this, Link.Start, Link.End);
 				string target = ToLinkUri(Link.URL);
 				if (target != null)
 					BeginInvoke((System.Windows.Forms.MethodInvoker) delegate { Process.Start(target); });
@@ -407,9 +401,9 @@ namespace ChatRoom
 				string emoji;
 				char c = '\0';
 				int pos = this.SelectionStart;
-				int pd = this.Text.Length;
-				while (pos >= 0 & pos < pd) {
-					c = Conversions.ToChar(this.Text.Substring(pos, 1));
+				int textLength = this.Text.Length;
+				while (pos >= 0 & pos < textLength) {
+					c = this.Text[pos];
 					switch (utf16_type(c)) {
 						case enumUTF16Type.Normal:
 							return;
@@ -418,7 +412,7 @@ namespace ChatRoom
 							int next_offset = pos;
 							do {
 								next_offset += 1;
-							} while (next_offset < pd && utf16_type(Conversions.ToChar(this.Text.Substring(next_offset, 1))) == enumUTF16Type.Mid);
+							} while (next_offset < textLength && utf16_type(this.Text[next_offset]) == enumUTF16Type.Mid);
 							// A flag is two regional indicators. Counted from the start of a run of
 							// them, every other one begins a flag and takes the next one with it.
 							if (is_regional(char.ConvertToUtf32(this.Text, pos))) {
@@ -427,10 +421,10 @@ namespace ChatRoom
 									run -= 2;
 								pos -= (pos - run) % 4;
 								next_offset = pos + 2;
-								if (next_offset + 1 < pd && is_regional(char.ConvertToUtf32(this.Text, next_offset)))
+								if (next_offset + 1 < textLength && is_regional(char.ConvertToUtf32(this.Text, next_offset)))
 									next_offset += 2;
 							}
-							//'## Perform the emoji click event
+							// Perform the emoji click event
 							emoji = this.Text.Substring(pos, next_offset - pos);
 							// Copied to a local so that the null check and the call see the same
 							// delegate.
@@ -442,7 +436,7 @@ namespace ChatRoom
 						case enumUTF16Type.Mid:
 							do {
 								pos -= 1;
-							} while (utf16_type(Conversions.ToChar(this.Text.Substring(pos, 1))) == enumUTF16Type.Mid & pos > 0);
+							} while (utf16_type(this.Text[pos]) == enumUTF16Type.Mid & pos > 0);
 							break;
 					}
 				}
@@ -452,7 +446,7 @@ namespace ChatRoom
 
 		private void TextboxEmoji_KeyPressed(object sender, KeyPressEventArgs e)
 		{
-			//'rebuild link blockDescs from the whole text if keypressed, as typing moves the links
+			// rebuild link blockDescs from the whole text if keypressed, as typing moves the links
 			blockDescs = new List<BlockDesc>();
 			TextboxEmoji_TextChanged(this, new TextChangedEventArgs(Range));
 		}

@@ -86,16 +86,16 @@ namespace ChatRoom.My {
                 if ((addedHandler == false)) {
                     object objectValue = global::System.Runtime.CompilerServices.RuntimeHelpers.GetObjectValue(addedHandlerLockObject);
                     global::Microsoft.VisualBasic.CompilerServices.ObjectFlowControl.CheckForSyncLockOnValueType(objectValue);
-                    bool temp2 = false;
+                    bool lockTaken = false;
                     try {
-                        global::System.Threading.Monitor.Enter(objectValue, ref temp2);
+                        global::System.Threading.Monitor.Enter(objectValue, ref lockTaken);
                         if ((addedHandler == false)) {
                             MyProject.Application.Shutdown += new global::Microsoft.VisualBasic.ApplicationServices.ShutdownEventHandler(MySettings.AutoSaveSettings);
                             addedHandler = true;
                         }
                     }
                     finally {
-                        if (temp2) {
+                        if (lockTaken) {
                             global::System.Threading.Monitor.Exit(objectValue);
                         }
                     }
